@@ -1,5 +1,8 @@
 Public Class FRM_UPDATE
     Private Sub FRM_UPDATE_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Static loaded As Boolean ' Mono raises Load again whenever the window is recreated; check once.
+        If loaded Then Return
+        loaded = True
         Me.ShowInTaskbar = False
         Module1.Check()
     End Sub
