@@ -92,6 +92,7 @@ Module Module1
                 GetVarible()
                 Return CheckInternetConnection() ' يوجد تحديث
             End If
+            If currentPart > latestPart Then Exit For ' the current version is ahead in this part: nothing newer
         Next
 
         Return False
