@@ -1,0 +1,30 @@
+' Jobs 1 and 2: the program's start, and the check for a newer version.
+Public Class CheckTests
+    Public Sub New()
+        NewDriveC()
+        Module1.AC_NAME = ""
+    End Sub
+
+    <Fact>
+    Public Sub StartShowsFrmUpdateWithTheLatestVersion()
+        WriteUpdateTxt("http://127.0.0.1:9/package.zip", "3.4.5", "3.4.5")
+        Dim window = StartProgram()
+        Assert.Equal("3.4.5", window.TXT_VIRSION.Text)
+        Assert.False(window.B_UPDATE.Enabled)
+        CloseProgram(window)
+    End Sub
+
+    <Fact>
+    Public Sub NoNewerVersionStopsAfterTheCheck()
+        WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.2.3", "1.2.3")
+        Assert.False(Module1.Check())
+        Assert.Equal("", Module1.AC_NAME) ' GetVarible did not run
+    End Sub
+
+    <Fact>
+    Public Sub AGreaterEarlierPartIsNoUpdate()
+        WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.9.5", "1.10.0")
+        Assert.False(Module1.Check())
+        Assert.Equal("", Module1.AC_NAME)
+    End Sub
+End Class
