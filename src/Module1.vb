@@ -19,6 +19,7 @@ Module Module1
     Private sqlttt As String
     Private sqlvvv As String
     Private sqlcheck As String
+    Private Ping_Host As String = "www.google.com"
 
 
     Private appName As String ' اسم البرنامج
@@ -132,6 +133,8 @@ Module Module1
                             Db_Location = value
                         Case "DATABASE_NAME"
                             DATABASE_NAME = value
+                        Case "Ping_Host"
+                            Ping_Host = value
                     End Select
                 End If
             Next
@@ -154,7 +157,7 @@ Module Module1
             ProgressChanged() ' تحديث واجهة المستخدم
 
             Using ping As New Ping()
-                Dim reply As PingReply = ping.Send("www.google.com") ' محاولة الاتصال بموقع خارجي
+                Dim reply As PingReply = ping.Send(Ping_Host) ' محاولة الاتصال بموقع خارجي
 
                 DownloadUpdate()
             End Using
