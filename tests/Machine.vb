@@ -8,9 +8,10 @@ Imports System.Reflection
 ' What the tests share: a working folder that plays drive C:, the settings files, the update server,
 ' the SQL Server stand-in, the program's own start and its message boxes.
 Module Machine
-    Private ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
+    Private ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(Machine).Assembly.Location), "../../../../stubs"))
     Private ReadOnly Answered As New HashSet(Of Form)
     Private SqlServerPort As Integer
+    Private ReadOnly UiWork As Concurrent.BlockingCollection(Of Action) = StartUiThread()
 
     ' A new working folder, made current: the settings files live there under their Windows names, and the
     ' folder that the tar line names without its backslashes (see README) leads to the code's temp folder.
@@ -105,7 +106,7 @@ Module Machine
 
     ' Makes a database holding a row of text through the program's own sqlcmd call.
     Public Sub MakeDatabase(name As String, rowText As String)
-        WriteFile("make.sql", $"CREATE DATABASE [{name}]" & vbLf & "GO" & vbLf & $"USE [{name}]" & vbLf &
+        WriteFile(Path.GetFullPath("make.sql"), $"CREATE DATABASE [{name}]" & vbLf & "GO" & vbLf & $"USE [{name}]" & vbLf &
                   "CREATE TABLE items (name TEXT);" & vbLf & $"INSERT INTO items VALUES ('{rowText}');")
         Module1.RunSQLQueryViaCmd(Path.GetFullPath("make.sql"))
     End Sub
@@ -164,11 +165,27 @@ Module Machine
         box.Invoke(Sub() box.DialogResult = result)
     End Sub
 
-    ' Runs the program's own start (My.Application) on a thread of its own; returns the window it shows.
+    ' Mono posts the forms' asynchronous work (BackgroundWorker progress among it) to the thread that first
+    ' used Windows Forms; so that thread is made as this module starts, before any form, and runs each start.
+    Private Function StartUiThread() As Concurrent.BlockingCollection(Of Action)
+        Dim work As New Concurrent.BlockingCollection(Of Action)
+        Dim ready As New ManualResetEventSlim()
+        Dim ui As New Thread(Sub()
+                                 SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                                 ready.Set()
+                                 For Each action In work.GetConsumingEnumerable()
+                                     action()
+                                 Next
+                             End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        ready.Wait()
+        Return work
+    End Function
+
+    ' Runs the program's own start (My.Application) on that thread; returns the window it shows.
     Public Function StartProgram() As FRM_UPDATE
-        Dim start As New Thread(Sub() GetType(FRM_UPDATE).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})) With {.IsBackground = True}
-        start.SetApartmentState(ApartmentState.STA)
-        start.Start()
+        UiWork.Add(Sub() GetType(FRM_UPDATE).Assembly.EntryPoint.Invoke(Nothing, {New String() {}}))
         Dim window As FRM_UPDATE = Nothing
         Assert.True(WaitFor(Function()
                                 window = OpenForms().OfType(Of FRM_UPDATE)().FirstOrDefault(Function(f) f.Visible)
@@ -179,5 +196,21 @@ Module Machine
 
     Public Sub CloseProgram(window As FRM_UPDATE)
         window.Invoke(Sub() window.Close())
+    End Sub
+
+    ' The tests' own program, run by a test in the working folder it prepared: the update through the Update
+    ' button, to the success message and the End that follows it, which ends this process and no test run.
+    Public Sub Main()
+        Dim window = StartProgram()
+        Answer(WaitForBox("يوجد تحديث متوفر"), DialogResult.Yes)
+        Assert.True(WaitFor(Function() window.B_UPDATE.Enabled))
+        window.Invoke(Sub() window.B_UPDATE.PerformClick())
+        Answer(WaitForBox("Files copied successfully."), DialogResult.OK)
+        Dim success = WaitForBox("اكتمل التحديث بنجاح!")
+        Assert.True(WaitFor(Function() window.ProgressBarUpdate.Value = 100))
+        Assert.Equal("اكتمل التحديث بنجاح!", window.LabelStatus.Text)
+        Console.WriteLine("Progress shown: " & window.ProgressBarUpdate.Value)
+        Answer(success, DialogResult.OK)
+        Thread.Sleep(Timeout.Infinite)
     End Sub
 End Module

@@ -1,0 +1,59 @@
+' Job 3 (fetch the update and ask) and job 4 a, b, d, f (install it, on the Update button).
+Public Class UpdateTests
+    Private ReadOnly DriveC As String = NewDriveC()
+
+    Public Sub New()
+        WriteInfoTxt("REST_UPDATE")
+    End Sub
+
+    <Fact>
+    Public Sub NewerVersionIsDownloadedAndTheUserAsked()
+        Dim package = MakePackage("", "")
+        WriteUpdateTxt(Serve(package), "2.0.1", "2.0.0")
+        Dim window = StartProgram()
+        Dim question = WaitForBox("يوجد تحديث متوفر")
+        Assert.Equal(package, File.ReadAllBytes(DriveC & "/download/package.zip"))
+        Assert.False(window.B_UPDATE.Enabled)
+        Answer(question, DialogResult.Yes)
+        Assert.True(WaitFor(Function() window.B_UPDATE.Enabled AndAlso window.Opacity = 1 AndAlso window.ShowInTaskbar))
+        CloseProgram(window)
+    End Sub
+
+    <Fact>
+    Public Sub CloseApplicationEndsTheProgramNamedAppName()
+        File.Copy("/bin/sleep", "restapp")
+        Process.Start("chmod", "+x restapp").WaitForExit()
+        Dim running = Process.Start(Path.GetFullPath("restapp"), "600")
+        WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.0", "1.0")
+        Module1.Check()
+        CallStep("CloseApplication")
+        Assert.True(running.WaitForExit(5000))
+    End Sub
+
+    <Fact>
+    Public Sub CompressFolderZipsTheProgramFolder()
+        WriteFile(DriveC & "/program/menu/items.txt", "burger")
+        Module1.GetVarible()
+        CallStep("CompressFolder")
+        Dim backup = Directory.GetFiles(DriveC & "/backup", "SPEEDOO_REST_*.zip").Single()
+        Using zip = IO.Compression.ZipFile.OpenRead(backup)
+            Assert.Equal({"menu/items.txt"}, zip.Entries.Where(Function(e) e.Length > 0).Select(Function(e) e.FullName))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdateButtonInstallsThePackageAndEnds()
+        WriteFile(DriveC & "/program/old.txt", "kept")
+        WriteUpdateTxt(Serve(MakePackage("SELECT 1;", "SELECT 2;")), "2.0.1", "2.0.0")
+        Dim run = Process.Start(New ProcessStartInfo("mono", $"""{GetType(Machine).Assembly.Location}""") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim output = run.StandardOutput.ReadToEnd()
+        run.WaitForExit()
+        Assert.Equal(0, run.ExitCode)
+        Assert.Contains("Progress shown: 100", output)
+        Assert.Equal("from the package", File.ReadAllText(DriveC & "/program/new.txt"))
+        Assert.True(File.Exists(DriveC & "/program/old.txt"))
+        Assert.False(Directory.Exists("C:\MySettingRESTAURANT\Update\Update_Exe\TempExtract"))
+        Assert.False(File.Exists(DriveC & "/download/package.zip"))
+    End Sub
+End Class
