@@ -211,6 +211,7 @@ Module Machine
         Assert.Equal("اكتمل التحديث بنجاح!", window.LabelStatus.Text)
         Console.WriteLine("Progress shown: " & window.ProgressBarUpdate.Value)
         Answer(success, DialogResult.OK)
-        Thread.Sleep(Timeout.Infinite)
+        Thread.Sleep(TimeSpan.FromMinutes(1))
+        Environment.Exit(1) ' the updater did not end
     End Sub
 End Module
