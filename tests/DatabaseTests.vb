@@ -21,6 +21,17 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub BackupOfAnUnknownDatabaseShowsSqlServersMessage()
+        WriteInfoTxt("NO_SUCH_DATABASE")
+        Module1.GetVarible()
+        Dim backup = CType(CallStep("BackpDatabase"), Task)
+        Dim box = WaitForBox("An error occurred: 000066")
+        Assert.Contains("Database 'NO_SUCH_DATABASE' does not exist.", BoxText(box))
+        Answer(box, DialogResult.OK)
+        Assert.True(backup.Wait(60000))
+    End Sub
+
+    <Fact>
     Public Sub SqltttAndSqlvvvChangeTheDatabase()
         WriteScript("sqlttt", "INSERT INTO items VALUES ('ttt-row');")
         WriteScript("sqlvvv", "INSERT INTO items VALUES ('vvv-row');")

@@ -20,6 +20,17 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub ACompleteFileAlreadyThereIsReused()
+        Dim package = MakePackage("", "")
+        Dim complete = New String("x"c, package.Length)
+        WriteFile(DriveC & "/download/package.zip", complete)
+        WriteUpdateTxt(Serve(package), "2.0.1", "2.0.0")
+        Module1.Check()
+        Answer(WaitForBox("يوجد تحديث متوفر"), DialogResult.Yes)
+        Assert.Equal(complete, File.ReadAllText(DriveC & "/download/package.zip"))
+    End Sub
+
+    <Fact>
     Public Sub CloseApplicationEndsTheProgramNamedAppName()
         File.Copy("/bin/sleep", "restapp")
         Process.Start("chmod", "+x restapp").WaitForExit()
