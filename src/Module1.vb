@@ -77,6 +77,7 @@ Module Module1
             Next
         Else
             MessageBox.Show("File does not exist.") ' إذا لم يوجد الملف
+            Return False
         End If
         FRM_UPDATE.TXT_VIRSION.Text = Latest_Version
 
@@ -189,8 +190,6 @@ Module Module1
                                         Else
                                             End
                                         End If
-                                    Else
-                                        End
                                     End If
                                 End If
 
@@ -216,7 +215,7 @@ Module Module1
                                                     End
                                                 End If
                                             Else
-                                                End
+                                                Throw New IOException("The download ended early.")
                                             End If
                                         Catch ex As Exception
                                             If retryCount = maxRetries - 1 Then
@@ -690,6 +689,11 @@ Module Module1
     End Sub
 
     Public Sub ProgressChanged() ' دالة لتغيير واجهة المستخدم أثناء التحقق
+        Dim frmUpdate As FRM_UPDATE = Application.OpenForms.OfType(Of FRM_UPDATE)().FirstOrDefault()
+        If frmUpdate IsNot Nothing AndAlso frmUpdate.InvokeRequired Then ' the download's thread: show it on the window's own
+            frmUpdate.Invoke(New Action(AddressOf ProgressChanged))
+            Return
+        End If
         If AC_NAME.Trim.Length > 0 Then
             If AC_PROGRASS = 18 Then
                 SomeFunction()

@@ -27,4 +27,13 @@ Public Class CheckTests
         Assert.False(Module1.Check())
         Assert.Equal("", Module1.AC_NAME)
     End Sub
+
+    <Fact>
+    Public Sub NoUpdateTxtStopsAfterTheMessage()
+        ' as the program starts: no version read yet
+        GetType(Module1).GetField("Current_Version", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Dim check = Task.Run(Function() Module1.Check())
+        Answer(WaitForBox("File does not exist."), DialogResult.OK)
+        Assert.False(check.Result)
+    End Sub
 End Class

@@ -13,6 +13,12 @@ Module Machine
     Private SqlServerPort As Integer
     Private ReadOnly UiWork As Concurrent.BlockingCollection(Of Action) = StartUiThread()
 
+    ' The updater's End ends the process with exit code 0: inside the test run that fails the run, not passes it.
+    Sub New()
+        AddHandler AppDomain.CurrentDomain.ProcessExit,
+            Sub() If Environment.StackTrace.Contains("EndApp") AndAlso Assembly.GetEntryAssembly() IsNot GetType(Machine).Assembly Then Process.GetCurrentProcess().Kill()
+    End Sub
+
     ' A new working folder, made current: the settings files live there under their Windows names, and the
     ' folder that the tar line names without its backslashes (see README) leads to the code's temp folder.
     Public Function NewDriveC() As String
@@ -60,15 +66,19 @@ Module Machine
         listener.Stop()
     End Function
 
-    ' Serves bytes over HTTP on 127.0.0.1 with their Content-Length, as the update server does; returns the url.
-    Public Function Serve(bytes As Byte()) As String
+    ' Serves bodies over HTTP on 127.0.0.1 with their Content-Length, as the update server does: one a request
+    ' in turn, the last one from then on. Returns the url.
+    Public Function Serve(ParamArray bodies As Byte()()) As String
         Dim listener As New HttpListener()
         Dim url = $"http://127.0.0.1:{FreePort()}/"
         listener.Prefixes.Add(url)
         listener.Start()
+        Dim served = 0
         Dim server As New Thread(Sub()
                                      Do
                                          Dim context = listener.GetContext()
+                                         Dim bytes = bodies(Math.Min(served, bodies.Length - 1))
+                                         served += 1
                                          Try
                                              context.Response.ContentLength64 = bytes.Length
                                              context.Response.OutputStream.Write(bytes, 0, bytes.Length)

@@ -16,11 +16,12 @@ Public Class UpdateTests
         Assert.False(window.B_UPDATE.Enabled)
         Answer(question, DialogResult.Yes)
         Assert.True(WaitFor(Function() window.B_UPDATE.Enabled AndAlso window.Opacity = 1 AndAlso window.ShowInTaskbar))
+        Assert.True(WaitFor(Function() window.LabelStatus.Text = "DownloadFinished..." AndAlso window.ProgressBarUpdate.Value = 18))
         CloseProgram(window)
     End Sub
 
     <Fact>
-    Public Sub ACompleteFileAlreadyThereIsReused()
+    Public Sub AFileAlreadyThereIsReusedOnlyWhenComplete()
         Dim package = MakePackage("", "")
         Dim complete = New String("x"c, package.Length)
         WriteFile(DriveC & "/download/package.zip", complete)
@@ -28,6 +29,13 @@ Public Class UpdateTests
         Module1.Check()
         Answer(WaitForBox("يوجد تحديث متوفر"), DialogResult.Yes)
         Assert.Equal(complete, File.ReadAllText(DriveC & "/download/package.zip"))
+        ' one left short by an interrupted download; the server answers the size request, then a download
+        ' that comes out short, then the whole package
+        WriteFile(DriveC & "/download/package.zip", "left by an interrupted download")
+        WriteUpdateTxt(Serve(package, package.Take(100).ToArray(), package), "2.0.1", "2.0.0")
+        Module1.Check()
+        Answer(WaitForBox("يوجد تحديث متوفر"), DialogResult.Yes)
+        Assert.Equal(package, File.ReadAllBytes(DriveC & "/download/package.zip"))
     End Sub
 
     <Fact>
