@@ -325,7 +325,7 @@ Module Module1
             AC_NAME = "BackpDatabase..." ' تغيير الاسم الحالي
             AC_PROGRASS = 40 ' تغيير مقدار التقدم
             BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
-            BackpDatabase()
+            BackpDatabase().Wait()
 
             AC_NAME = "SetFolderPermissions..." ' تغيير الاسم الحالي
             AC_PROGRASS = 50 ' تغيير مقدار التقدم
@@ -363,17 +363,18 @@ Module Module1
             If String.IsNullOrEmpty(errorOutput) Then
                 Console.WriteLine("ZIP archive created successfully.")
             Else
-                Console.WriteLine("Error creating ZIP archive: " & errorOutput)
+                Throw New IOException("Error creating ZIP archive: " & errorOutput)
             End If
         Catch ex As Exception
             Console.WriteLine("An error occurred: " & ex.Message)
+            Throw
         End Try
     End Sub
 
     Private Function CompressFolder()
 
         Console.WriteLine("CompressFolder...")
-        Dim backupDirectory As String = Path.GetDirectoryName(Compress_Location)
+        Dim backupDirectory As String = Compress_Location
 
         If Not Directory.Exists(backupDirectory) Then
             Directory.CreateDirectory(backupDirectory)
@@ -387,6 +388,7 @@ Module Module1
             ZIP_FILE(Speedoo_Location, zipFilePath)
         Catch ex As Exception
             MsgBox("An error occurred: 0002111 " & ex.Message, MsgBoxStyle.Critical, "Error")
+            Throw
         End Try
         Return False
     End Function
@@ -395,7 +397,7 @@ Module Module1
         Console.WriteLine("BackpDatabase...")
         Return Task.Run(Function()
 
-                            Dim directoryPath As String = Path.GetDirectoryName(Db_Location)
+                            Dim directoryPath As String = Db_Location
                             If Not Directory.Exists(directoryPath) Then
                                 Directory.CreateDirectory(directoryPath)
                             End If
@@ -461,7 +463,7 @@ Module Module1
     Private Function SetFolderPermissions()
         Console.WriteLine("SetFolderPermissions...")
 
-        Dim command As String = String.Format("icacls ""{0}"" /grant Everyone:(OI)(CI)F /grant Users:(OI)(CI)F /T", Speedoo_Location)
+        Dim command As String = String.Format("icacls ""{0}"" /grant ""{1}\{2}:(OI)(CI)F"" /T", Speedoo_Location, Environment.UserDomainName, Environment.UserName)
 
         Try
             Dim process As New Process()

@@ -60,9 +60,42 @@ Public Class UpdateTests
         End Using
     End Sub
 
+    ' The settings read as before the Update button: the install's steps report their progress.
+    Private Sub ReadTheSettings()
+        WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.0", "1.0")
+        Module1.Check()
+        Module1.GetVarible()
+    End Sub
+
+    <Fact>
+    Public Sub AnArchiveThatFailsStopsTheInstall()
+        Directory.CreateDirectory(DriveC & "/program") ' empty: Compress-Archive finds nothing to pack
+        ReadTheSettings()
+        Dim install = Task.Run(Function() CallStep("StartInstall"))
+        Answer(WaitForBox("An error occurred: 0002111 Error creating ZIP archive"), DialogResult.OK)
+        Answer(WaitForBox("THERE IS PROBLEM WITH CODE"), DialogResult.OK)
+        Assert.True(install.Wait(60000))
+        Assert.False(Directory.Exists(DriveC & "/database")) ' no step after it ran
+    End Sub
+
+    <Fact>
+    Public Sub TheInstallWaitsForTheDatabaseBackup()
+        WriteFile(DriveC & "/program/old.txt", "kept")
+        WriteInfoTxt("NO_SUCH_DATABASE")
+        ReadTheSettings()
+        Dim install = Task.Run(Function() CallStep("StartInstall"))
+        Dim backupFailed = WaitForBox("An error occurred: 000066")
+        Thread.Sleep(3000)
+        Assert.False(Directory.Exists("C:\MySettingRESTAURANT\Update\Update_Exe\TempExtract"), "the package was extracted meanwhile")
+        Answer(backupFailed, DialogResult.OK)
+        Answer(WaitForBox("Error extracting file"), DialogResult.OK) ' no package was downloaded
+        Assert.True(install.Wait(60000))
+    End Sub
+
     <Fact>
     Public Sub UpdateButtonInstallsThePackageAndEnds()
         WriteFile(DriveC & "/program/old.txt", "kept")
+        MakeDatabase("REST_UPDATE", "burger-row")
         WriteUpdateTxt(Serve(MakePackage("SELECT 1;", "SELECT 2;")), "2.0.1", "2.0.0")
         Dim run = Process.Start(New ProcessStartInfo("mono", $"""{GetType(Machine).Assembly.Location}""") With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
@@ -72,6 +105,8 @@ Public Class UpdateTests
         Assert.Contains("Progress shown: 100", output)
         Assert.Equal("from the package", File.ReadAllText(DriveC & "/program/new.txt"))
         Assert.True(File.Exists(DriveC & "/program/old.txt"))
+        Dim rights = Process.Start(New ProcessStartInfo("stat", $"-c %A ""{DriveC}/program/old.txt""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.Equal("-", rights.StandardOutput.ReadToEnd()(8)) ' full rights went to this account, not to every user
         Assert.False(Directory.Exists("C:\MySettingRESTAURANT\Update\Update_Exe\TempExtract"))
         Assert.False(File.Exists(DriveC & "/download/package.zip"))
     End Sub
