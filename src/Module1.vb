@@ -563,7 +563,7 @@ Module Module1
                         ' تحسين إخراج الأخطاء
                         Console.WriteLine("Copy Output: " & output)
 
-                        If process.ExitCode <> 0 And errors.Trim.Length > 0 Then
+                        If process.ExitCode >= 8 Then ' robocopy: below 8 is success, 8 and above a failure
                             Console.WriteLine("Error copying files: " & errors)
                             Return False
                         Else
@@ -572,9 +572,11 @@ Module Module1
                     End Using
                 Catch ex As Exception
                     MessageBox.Show("Error starting process as administrator: " & ex.Message)
+                    Return False
                 End Try
             Else
                 MessageBox.Show("No inner directory found in TempExtract.")
+                Return False
             End If
 
             Console.WriteLine(zipFilePath)
@@ -599,7 +601,7 @@ Module Module1
         End Try
     End Function
 
-    Public Sub ExecuteQueriesWithRetry()
+    Public Sub ExecuteQueriesWithRetry(Optional retried As Boolean = False)
         Console.WriteLine("ExecuteQueriesWithRetry...")
 
         Try
@@ -609,11 +611,12 @@ Module Module1
             RunSQLQueryViaCmd(sqlvvv)
 
         Catch ex As Exception
+            If retried Then Throw ' the retry failed too
             ' التعامل مع استثناء الاستعلام الأول
             RunSQLQueryViaCmd(sqlvvv)
 
             RunSQLQueryViaCmd(sqlcheck)
-            ExecuteQueriesWithRetry() ' إعادة استدعاء الدالة لإعادة محاولة تنفيذ الاستعلامات
+            ExecuteQueriesWithRetry(True) ' إعادة استدعاء الدالة لإعادة محاولة تنفيذ الاستعلامات
 
         End Try
     End Sub

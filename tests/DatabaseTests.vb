@@ -53,4 +53,15 @@ Public Class DatabaseTests
         Assert.Equal(1, CountIn(DatabaseFile(Database), "ttt-row"))
         Assert.Equal(2, CountIn(DatabaseFile(Database), "vvv-row")) ' once in the retry, once in the second round
     End Sub
+
+    <Fact>
+    Public Sub AScriptThatStillFailsAfterSqlcheckIsTriedOnceMore()
+        WriteScript("sqlttt", "INSERT INTO error_log VALUES ('ttt-row');")
+        WriteScript("sqlvvv", "INSERT INTO items VALUES ('vvv-row');")
+        WriteScript("sqlcheck", "SELECT 1;")
+        Dim run = Task.Run(Sub() Module1.ExecuteQueriesWithRetry())
+        Answer(WaitForBox("Error: Error executing SQL query"), DialogResult.OK)
+        Answer(WaitForBox("Error: Error executing SQL query"), DialogResult.OK)
+        Assert.True(WaitFor(Function() run.IsFaulted), "the scripts ran again")
+    End Sub
 End Class

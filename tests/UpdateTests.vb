@@ -93,6 +93,25 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub ACopyThatFailsKeepsThePackage()
+        ReadTheSettings()
+        ' a zip with no inner folder
+        WriteFile(DriveC & "/flat/new.txt", "from the package")
+        Directory.CreateDirectory(DriveC & "/download")
+        IO.Compression.ZipFile.CreateFromDirectory(DriveC & "/flat", DriveC & "/download/package.zip")
+        Dim copy = Task.Run(Function() CallStep("ExtractAndCopyData"))
+        Answer(WaitForBox("No inner directory found in TempExtract."), DialogResult.OK)
+        Assert.True(copy.Wait(10000) AndAlso Not CBool(copy.Result))
+        Assert.True(File.Exists(DriveC & "/download/package.zip"))
+        ' robocopy fails: the program folder holds a file where the package has a folder
+        File.WriteAllBytes(DriveC & "/download/package.zip", MakePackage("", ""))
+        WriteFile(DriveC & "/program/MySettingRESTAURANT", "a file")
+        copy = Task.Run(Function() CallStep("ExtractAndCopyData"))
+        Assert.True(copy.Wait(20000) AndAlso Not CBool(copy.Result), "the copy was reported done")
+        Assert.True(File.Exists(DriveC & "/download/package.zip"))
+    End Sub
+
+    <Fact>
     Public Sub UpdateButtonInstallsThePackageAndEnds()
         WriteFile(DriveC & "/program/old.txt", "kept")
         MakeDatabase("REST_UPDATE", "burger-row")
