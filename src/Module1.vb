@@ -695,7 +695,7 @@ Module Module1
 
     Public Sub ProgressChanged() ' دالة لتغيير واجهة المستخدم أثناء التحقق
         Dim frmUpdate As FRM_UPDATE = Application.OpenForms.OfType(Of FRM_UPDATE)().FirstOrDefault()
-        If frmUpdate IsNot Nothing AndAlso frmUpdate.InvokeRequired Then ' the download's thread: show it on the window's own
+        If frmUpdate IsNot Nothing AndAlso frmUpdate.InvokeRequired Then ' called on the download's thread: update the window on its own thread
             frmUpdate.Invoke(New Action(AddressOf ProgressChanged))
             Return
         End If
