@@ -43,8 +43,7 @@ Public Class UpdateTests
         File.Copy("/bin/sleep", "restapp")
         Process.Start("chmod", "+x restapp").WaitForExit()
         Dim running = Process.Start(Path.GetFullPath("restapp"), "600")
-        WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.0", "1.0")
-        Module1.Check()
+        ReadTheSettings()
         CallStep("CloseApplication")
         Assert.True(running.WaitForExit(5000))
     End Sub
