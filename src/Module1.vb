@@ -701,7 +701,7 @@ Module Module1
         End If
         If AC_NAME.Trim.Length > 0 Then
             If AC_PROGRASS = 18 Then
-                SomeFunction()
+                EnableUpdateButton()
             End If
             FRM_UPDATE.LabelStatus.Text = AC_NAME
             FRM_UPDATE.ProgressBarUpdate.Value = AC_PROGRASS
@@ -711,7 +711,7 @@ Module Module1
         End If
     End Sub
 
-    Public Sub SomeFunction() ' دالة لتمكين زر التحديث
+    Public Sub EnableUpdateButton() ' دالة لتمكين زر التحديث
         Dim frmUpdate As FRM_UPDATE = Application.OpenForms.OfType(Of FRM_UPDATE)().FirstOrDefault()
         If frmUpdate IsNot Nothing Then
             frmUpdate.EnableUpdateButton() ' استخدم الدالة لتمكين الزر
