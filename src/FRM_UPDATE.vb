@@ -8,7 +8,7 @@ Public Class FRM_UPDATE
     End Sub
 
     Private Sub B_UPDATE_Click(sender As Object, e As EventArgs) Handles B_UPDATE.Click
-        Module1.CheckForUpdates()
+        Module1.StartInstallInBackground()
 
 
     End Sub

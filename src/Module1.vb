@@ -25,11 +25,11 @@ Module Module1
     Private appName As String ' اسم البرنامج
     Private Latest_Version As String ' أحدث إصدار
     Private Current_Version As String ' الإصدار الحالي (يقرؤه البرنامج)
-    Public WithEvents BackgroundWorkerZZ As New BackgroundWorker ' هذا هو العامل الخلفي
+    Public WithEvents InstallWorker As New BackgroundWorker ' هذا هو العامل الخلفي
 
-    Public Sub CheckForUpdates()
-        If Not BackgroundWorkerZZ.IsBusy Then
-            BackgroundWorkerZZ.RunWorkerAsync()
+    Public Sub StartInstallInBackground()
+        If Not InstallWorker.IsBusy Then
+            InstallWorker.RunWorkerAsync()
         End If
     End Sub
 
@@ -37,13 +37,13 @@ Module Module1
     Public Function Check() ' دالة للتحقق من التحديثات
 
         ' ضبط خصائص العامل الخلفي
-        BackgroundWorkerZZ.WorkerReportsProgress = True
-        BackgroundWorkerZZ.WorkerSupportsCancellation = True
+        InstallWorker.WorkerReportsProgress = True
+        InstallWorker.WorkerSupportsCancellation = True
 
         ' ربط الأحداث
-        AddHandler BackgroundWorkerZZ.DoWork, AddressOf backgroundWorkerZZ_DoWork
-        AddHandler BackgroundWorkerZZ.ProgressChanged, AddressOf backgroundWorkerZZ_ProgressChanged
-        AddHandler BackgroundWorkerZZ.RunWorkerCompleted, AddressOf backgroundWorkerZZ_RunWorkerCompleted
+        AddHandler InstallWorker.DoWork, AddressOf installWorker_DoWork
+        AddHandler InstallWorker.ProgressChanged, AddressOf installWorker_ProgressChanged
+        AddHandler InstallWorker.RunWorkerCompleted, AddressOf installWorker_RunWorkerCompleted
 
         Dim filePath As String = "C:\MySettingRESTAURANT\Update\Update.txt"
 
@@ -309,27 +309,27 @@ Module Module1
         Try
             AC_NAME = "StartInstall..." ' تغيير الاسم الحالي
             AC_PROGRASS = 20 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
             Console.WriteLine("StartInstall...")
 
             AC_NAME = "CloseApplication..." ' تغيير الاسم الحالي
             AC_PROGRASS = 25 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
             CloseApplication()
 
             AC_NAME = "CompressFolder..." ' تغيير الاسم الحالي
             AC_PROGRASS = 30 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
             CompressFolder()
 
             AC_NAME = "BackpDatabase..." ' تغيير الاسم الحالي
             AC_PROGRASS = 40 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
             BackpDatabase().Wait()
 
             AC_NAME = "SetFolderPermissions..." ' تغيير الاسم الحالي
             AC_PROGRASS = 50 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
             SetFolderPermissions()
 
             DeleteLocale()
@@ -490,7 +490,7 @@ Module Module1
     Private Function ExtractAndCopyData() As Boolean
         AC_NAME = "ExtractAndCopyData..." ' تغيير الاسم الحالي
         AC_PROGRASS = 60 ' تغيير مقدار التقدم
-        BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+        InstallWorker.ReportProgress(AC_PROGRASS)
         Console.WriteLine("ExtractAndCopyData...")
 
         Try
@@ -532,7 +532,7 @@ Module Module1
 
             AC_NAME = "Copy files ..." ' تغيير الاسم الحالي
             AC_PROGRASS = 70 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
 
             Dim innerDirectory As String = Directory.GetDirectories(tempExtractPath).FirstOrDefault()
 
@@ -585,13 +585,13 @@ Module Module1
 
             AC_NAME = "Copy ExecuteQueriesWithRetry ..." ' تغيير الاسم الحالي
             AC_PROGRASS = 90 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
 
             ExecuteQueriesWithRetry()
 
             AC_NAME = "اكتمل التحديث بنجاح!" ' تغيير الاسم الحالي
             AC_PROGRASS = 100 ' تغيير مقدار التقدم
-            BackgroundWorkerZZ.ReportProgress(AC_PROGRASS)
+            InstallWorker.ReportProgress(AC_PROGRASS)
             MessageBox.Show("اكتمل التحديث بنجاح!", "تحديث")
             End
             Return True
@@ -661,7 +661,7 @@ Module Module1
         End Using
     End Function
 
-    Private Sub backgroundWorkerZZ_DoWork(sender As Object, e As DoWorkEventArgs)
+    Private Sub installWorker_DoWork(sender As Object, e As DoWorkEventArgs)
         Try
             StartInstall()
         Catch ex As Exception
@@ -669,7 +669,7 @@ Module Module1
         End Try
     End Sub
 
-    Private Sub backgroundWorkerZZ_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+    Private Sub installWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
 
         If e.Error IsNot Nothing Then
             MessageBox.Show("حدث خطأ: " & e.Error.Message, "خطأ", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -680,7 +680,7 @@ Module Module1
         End If
     End Sub
 
-    Public Sub backgroundWorkerZZ_ProgressChanged(sender As Object, e As ProgressChangedEventArgs)
+    Public Sub installWorker_ProgressChanged(sender As Object, e As ProgressChangedEventArgs)
 
         If AC_NAME.Trim.Length > 0 Then
 
