@@ -7,7 +7,7 @@ Imports System.Data.SqlClient
 
 Module Module1
     Public AC_NAME As String
-    Public AC_PROGRASS As Integer
+    Public AC_PROGRESS As Integer
 
     Private connectionString As String
     Private url As String
@@ -91,7 +91,7 @@ Module Module1
             Dim latestPart As Integer = Integer.Parse(latestVersionParts(i))
 
             If currentPart < latestPart Then
-                GetVarible()
+                GetVariables()
                 Return CheckInternetConnection() ' يوجد تحديث
             End If
             If currentPart > latestPart Then Exit For ' the current version is ahead in this part: nothing newer
@@ -101,9 +101,9 @@ Module Module1
 
     End Function
 
-    Public Function GetVarible()
+    Public Function GetVariables()
         AC_NAME = "GetVarible..." ' تغيير الاسم الحالي
-        AC_PROGRASS = 5 ' تغيير مقدار التقدم
+        AC_PROGRESS = 5 ' تغيير مقدار التقدم
         ProgressChanged() ' تحديث واجهة المستخدم
 
         Console.WriteLine("GetVarible...")
@@ -154,7 +154,7 @@ Module Module1
         Try
             ' تهيئة الاسم والتقدم
             AC_NAME = "CheckInternetConnection..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 10 ' تغيير مقدار التقدم
+            AC_PROGRESS = 10 ' تغيير مقدار التقدم
             ProgressChanged() ' تحديث واجهة المستخدم
 
             Using ping As New Ping()
@@ -171,7 +171,7 @@ Module Module1
 
     Public Function DownloadUpdate() As Task(Of Boolean) ' دالة لتحميل التحديث
         AC_NAME = "DownloadUpdate..." ' تغيير الاسم الحالي
-        AC_PROGRASS = 15 ' تغيير مقدار التقدم
+        AC_PROGRESS = 15 ' تغيير مقدار التقدم
         ProgressChanged() ' تحديث واجهة المستخدم
 
         Return Task.Run(Async Function()
@@ -239,7 +239,7 @@ Module Module1
 
         If Result = DialogResult.Yes Then
             AC_NAME = "DownloadFinished..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 18 ' تغيير مقدار التقدم
+            AC_PROGRESS = 18 ' تغيير مقدار التقدم
             ProgressChanged() ' تحديث واجهة المستخدم
             Return True
         Else
@@ -308,31 +308,31 @@ Module Module1
     Private Function StartInstall()
         Try
             AC_NAME = "StartInstall..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 20 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 20 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
             Console.WriteLine("StartInstall...")
 
             AC_NAME = "CloseApplication..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 25 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 25 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
             CloseApplication()
 
             AC_NAME = "CompressFolder..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 30 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 30 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
             CompressFolder()
 
             AC_NAME = "BackpDatabase..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 40 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
-            BackpDatabase().Wait()
+            AC_PROGRESS = 40 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
+            BackupDatabase().Wait()
 
             AC_NAME = "SetFolderPermissions..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 50 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 50 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
             SetFolderPermissions()
 
-            DeleteLocale()
+            DeleteLocal()
         Catch ex As Exception
             MessageBox.Show("THERE IS PROBLEM WITH CODE " & ex.Message)
             Return False
@@ -393,7 +393,7 @@ Module Module1
         Return False
     End Function
 
-    Private Function BackpDatabase()
+    Private Function BackupDatabase()
         Console.WriteLine("BackpDatabase...")
         Return Task.Run(Function()
 
@@ -424,7 +424,7 @@ Module Module1
                             Return False
                         End Function)
     End Function
-    Private Function DeleteLocale()
+    Private Function DeleteLocal()
         Console.WriteLine("DeleteLocale...")
         Try
 
@@ -489,8 +489,8 @@ Module Module1
 
     Private Function ExtractAndCopyData() As Boolean
         AC_NAME = "ExtractAndCopyData..." ' تغيير الاسم الحالي
-        AC_PROGRASS = 60 ' تغيير مقدار التقدم
-        InstallWorker.ReportProgress(AC_PROGRASS)
+        AC_PROGRESS = 60 ' تغيير مقدار التقدم
+        InstallWorker.ReportProgress(AC_PROGRESS)
         Console.WriteLine("ExtractAndCopyData...")
 
         Try
@@ -531,8 +531,8 @@ Module Module1
             Thread.Sleep(5000)
 
             AC_NAME = "Copy files ..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 70 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 70 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
 
             Dim innerDirectory As String = Directory.GetDirectories(tempExtractPath).FirstOrDefault()
 
@@ -584,14 +584,14 @@ Module Module1
             File.Delete(zipFilePath)
 
             AC_NAME = "Copy ExecuteQueriesWithRetry ..." ' تغيير الاسم الحالي
-            AC_PROGRASS = 90 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 90 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
 
             ExecuteQueriesWithRetry()
 
             AC_NAME = "اكتمل التحديث بنجاح!" ' تغيير الاسم الحالي
-            AC_PROGRASS = 100 ' تغيير مقدار التقدم
-            InstallWorker.ReportProgress(AC_PROGRASS)
+            AC_PROGRESS = 100 ' تغيير مقدار التقدم
+            InstallWorker.ReportProgress(AC_PROGRESS)
             MessageBox.Show("اكتمل التحديث بنجاح!", "تحديث")
             End
             Return True
@@ -685,7 +685,7 @@ Module Module1
         If AC_NAME.Trim.Length > 0 Then
 
             FRM_UPDATE.LabelStatus.Text = AC_NAME
-            FRM_UPDATE.ProgressBarUpdate.Value = AC_PROGRASS
+            FRM_UPDATE.ProgressBarUpdate.Value = AC_PROGRESS
         Else
             FRM_UPDATE.LabelStatus.Text = "يتم تحميل البيانات .... الرجاء الانتظار"
             FRM_UPDATE.ProgressBarUpdate.Value = 0
@@ -700,11 +700,11 @@ Module Module1
             Return
         End If
         If AC_NAME.Trim.Length > 0 Then
-            If AC_PROGRASS = 18 Then
+            If AC_PROGRESS = 18 Then
                 EnableUpdateButton()
             End If
             FRM_UPDATE.LabelStatus.Text = AC_NAME
-            FRM_UPDATE.ProgressBarUpdate.Value = AC_PROGRASS
+            FRM_UPDATE.ProgressBarUpdate.Value = AC_PROGRESS
         Else
             FRM_UPDATE.LabelStatus.Text = "يتم تحميل البيانات .... الرجاء الانتظار"
             FRM_UPDATE.ProgressBarUpdate.Value = 0

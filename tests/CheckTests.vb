@@ -18,7 +18,7 @@ Public Class CheckTests
     Public Sub NoNewerVersionStopsAfterTheCheck()
         WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.2.3", "1.2.3")
         Assert.False(Module1.Check())
-        Assert.Equal("", Module1.AC_NAME) ' GetVarible did not run
+        Assert.Equal("", Module1.AC_NAME) ' GetVariables did not run
     End Sub
 
     <Fact>

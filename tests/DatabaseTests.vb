@@ -6,7 +6,7 @@ Public Class DatabaseTests
     Public Sub New()
         WriteInfoTxt(Database)
         MakeDatabase(Database, "burger-row")
-        Module1.GetVarible()
+        Module1.GetVariables()
     End Sub
 
     Private Sub WriteScript(name As String, statement As String)
@@ -14,8 +14,8 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub BackpDatabaseWritesTheDatabaseIntoDbLocation()
-        CType(CallStep("BackpDatabase"), Task).Wait()
+    Public Sub BackupDatabaseWritesTheDatabaseIntoDbLocation()
+        CType(CallStep("BackupDatabase"), Task).Wait()
         Dim backup = Directory.GetFiles(DriveC & "/database", "SPEEDOO_REST_*.bak").Single()
         Assert.Equal(1, CountIn(backup, "burger-row"))
     End Sub
@@ -23,8 +23,8 @@ Public Class DatabaseTests
     <Fact>
     Public Sub BackupOfAnUnknownDatabaseShowsSqlServersMessage()
         WriteInfoTxt("NO_SUCH_DATABASE")
-        Module1.GetVarible()
-        Dim backup = CType(CallStep("BackpDatabase"), Task)
+        Module1.GetVariables()
+        Dim backup = CType(CallStep("BackupDatabase"), Task)
         Dim box = WaitForBox("An error occurred: 000066")
         Assert.Contains("Database 'NO_SUCH_DATABASE' does not exist.", BoxText(box))
         Answer(box, DialogResult.OK)

@@ -51,7 +51,7 @@ Public Class UpdateTests
     <Fact>
     Public Sub CompressFolderZipsTheProgramFolder()
         WriteFile(DriveC & "/program/menu/items.txt", "burger")
-        Module1.GetVarible()
+        Module1.GetVariables()
         CallStep("CompressFolder")
         Dim backup = Directory.GetFiles(DriveC & "/backup", "SPEEDOO_REST_*.zip").Single()
         Using zip = IO.Compression.ZipFile.OpenRead(backup)
@@ -63,7 +63,7 @@ Public Class UpdateTests
     Private Sub ReadTheSettings()
         WriteUpdateTxt("http://127.0.0.1:9/package.zip", "1.0", "1.0")
         Module1.Check()
-        Module1.GetVarible()
+        Module1.GetVariables()
     End Sub
 
     <Fact>
