@@ -343,12 +343,12 @@ Module Module1
 
     Public Sub ZIP_FILE(sourceFolder As String, destinationZip As String)
 
-        Dim command1 As String = String.Format("powershell.exe -Command ""Compress-Archive -Path '{0}\*' -DestinationPath '{1}' -Force""", sourceFolder, destinationZip)
+        Dim compressCommand As String = String.Format("powershell.exe -Command ""Compress-Archive -Path '{0}\*' -DestinationPath '{1}' -Force""", sourceFolder, destinationZip)
 
         Try
             Dim process As New Process()
             process.StartInfo.FileName = "cmd.exe"
-            process.StartInfo.Arguments = String.Format("/c {0}", command1)
+            process.StartInfo.Arguments = String.Format("/c {0}", compressCommand)
             process.StartInfo.RedirectStandardOutput = True
             process.StartInfo.RedirectStandardError = True
             process.StartInfo.UseShellExecute = False
@@ -407,9 +407,9 @@ Module Module1
                                     If connection.State = ConnectionState.Closed Then
                                         connection.Open()
                                     End If
-                                    Dim sqlBAKOP As String = "USE [master];BACKUP  DATABASE @DatabaseName " &
+                                    Dim backupSql As String = "USE [master];BACKUP  DATABASE @DatabaseName " &
                                                                    "To DISK = @BackupPath"
-                                    Using command As New SqlCommand(sqlBAKOP, connection)
+                                    Using command As New SqlCommand(backupSql, connection)
                                         command.Parameters.AddWithValue("@DatabaseName", DATABASE_NAME)
                                         command.Parameters.AddWithValue("@BackupPath", Db_Location & "\SPEEDOO_REST_" & DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss") & ".bak")
                                         command.ExecuteNonQuery()
@@ -495,7 +495,7 @@ Module Module1
 
         Try
             Dim zipFilePath As String = destinationPath ' المسار إلى ملف ZIP بعد التحميل
-            Dim destinationPat As String = Speedoo_Location & "\"
+            Dim destinationFolder As String = Speedoo_Location & "\"
             Dim tempExtractPath As String = "C:\MySettingRESTAURANT\Update\Update_Exe\TempExtract" ' المسار المؤقت للاستخراج
 
             If Not Directory.Exists(tempExtractPath) Then
@@ -537,8 +537,8 @@ Module Module1
             Dim innerDirectory As String = Directory.GetDirectories(tempExtractPath).FirstOrDefault()
 
             If innerDirectory IsNot Nothing Then
-                If Not Directory.Exists(destinationPat) Then
-                    Directory.CreateDirectory(destinationPat)
+                If Not Directory.Exists(destinationFolder) Then
+                    Directory.CreateDirectory(destinationFolder)
                 End If
 
                 ' بناء أمر robocopy
