@@ -158,7 +158,7 @@ Module Module1
             ProgressChanged() ' تحديث واجهة المستخدم
 
             Using ping As New Ping()
-                Dim reply As PingReply = ping.Send(Ping_Host) ' محاولة الاتصال بموقع خارجي
+                ping.Send(Ping_Host) ' محاولة الاتصال بموقع خارجي
 
                 DownloadUpdate()
             End Using
@@ -294,7 +294,6 @@ Module Module1
 
             Next
         End If
-        pname = Nothing
 
         Dim ppname As Process() = Process.GetProcessesByName("app-win")
         If ppname.Length > 0 Then
@@ -302,7 +301,6 @@ Module Module1
                 ppname(i).Kill()
             Next
         End If
-        ppname = Nothing
     End Sub
 
     Private Function StartInstall()
@@ -374,10 +372,8 @@ Module Module1
     Private Function CompressFolder()
 
         Console.WriteLine("CompressFolder...")
-        Dim backupDirectory As String = Compress_Location
-
-        If Not Directory.Exists(backupDirectory) Then
-            Directory.CreateDirectory(backupDirectory)
+        If Not Directory.Exists(Compress_Location) Then
+            Directory.CreateDirectory(Compress_Location)
         End If
 
         Dim zipFileName As String = "SPEEDOO_REST_" & DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss") & ".zip"
@@ -397,9 +393,8 @@ Module Module1
         Console.WriteLine("BackpDatabase...")
         Return Task.Run(Function()
 
-                            Dim directoryPath As String = Db_Location
-                            If Not Directory.Exists(directoryPath) Then
-                                Directory.CreateDirectory(directoryPath)
+                            If Not Directory.Exists(Db_Location) Then
+                                Directory.CreateDirectory(Db_Location)
                             End If
 
                             Try
@@ -643,7 +638,7 @@ Module Module1
 
             ' التأكد من عدم وجود أخطاء
             If output.Contains("error") Or output.Contains("Error") Then
-                Throw New Exception("Error executing SQL query" & output.ToString)
+                Throw New Exception("Error executing SQL query" & output)
             End If
 
         Catch ex As Exception
